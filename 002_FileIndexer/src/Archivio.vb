@@ -334,6 +334,18 @@ Public Module Archivio
 
 End Module
 
+''' <summary>Cartella dell'elenco PathList: la spunta dice se la scansione la comprende.</summary>
+Public NotInheritable Class VocePercorso
+    Public Property Id As Long
+    Public Property Percorso As String = ""
+    Public Property Attivo As Boolean
+
+    ' L'elenco delle cartelle nella finestra mostra il percorso.
+    Public Overrides Function ToString() As String
+        Return Percorso
+    End Function
+End Class
+
 Public NotInheritable Class StatoServizio
     Public Property Prodotto As String = ""
     Public Property IdMacchina As String = ""

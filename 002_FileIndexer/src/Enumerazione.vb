@@ -127,3 +127,21 @@ Public Module Enumerazione
     End Function
 
 End Module
+
+''' <summary>File trovato in una cartella, con le date lette dall'elenco.</summary>
+Public NotInheritable Class VoceFile
+    Public Property Percorso As String
+    Public Property Creazione As Date
+    Public Property Modifica As Date
+End Class
+
+''' <summary>
+''' Contenuto diretto di una cartella. Completa e' False quando l'elenco si e'
+''' interrotto per un errore, il cui codice sta in Errore.
+''' </summary>
+Public NotInheritable Class ContenutoCartella
+    Public Property Completa As Boolean
+    Public Property Errore As Integer
+    Public ReadOnly Property FileTrovati As New List(Of VoceFile)()
+    Public ReadOnly Property Sottocartelle As New List(Of String)()
+End Class

@@ -410,3 +410,13 @@ Public Module Licenza
     End Function
 
 End Module
+
+''' <summary>Stato della licenza d'uso, come lo calcola <see cref="Licenza.Verifica"/>.</summary>
+Public Enum StatoLicenza
+    ''' <summary>Periodo di prova in corso.</summary>
+    Prova
+    ''' <summary>Versione completa attivata.</summary>
+    Completa
+    ''' <summary>Periodo di prova concluso: il programma non si usa.</summary>
+    ProvaScaduta
+End Enum
