@@ -26,7 +26,7 @@ for _ in $(seq 50); do
 done
 
 xvfb-run -a -s "-screen 0 1600x1000x24" mono "$nunit" bin/tests/FileIndexer.Tests.dll \
-  --noheader --result="$lavoro/risultati.xml" --work="$lavoro"
+  --noheader --workers=0 --result="$lavoro/risultati.xml" --work="$lavoro"
 esito=$?
 
 python3 - "$lavoro/risultati.xml" <<'PY'

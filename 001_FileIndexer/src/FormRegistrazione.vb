@@ -12,6 +12,7 @@ Partial Public Class FormRegistrazione
     Private ReadOnly _client As ClientLicenze
 
     Public Sub New(client As ClientLicenze, nomeProgramma As String)
+        InitializeComponent()
         _client = client
 
         Text = nomeProgramma & " - registrazione"
