@@ -227,6 +227,7 @@ Public Class ProveFinestra
 
     <Test>
     Public Sub J7_VassoioNascondeRiapreEdEsce()
+        Archivio.InserisciPath(NuovaCartella("vassoio"), True)
         Dim f = Apri()
         ' la X riduce nel vassoio
         f.Close()
@@ -244,6 +245,22 @@ Public Class ProveFinestra
         f.mnuApri.PerformClick()
         Attendi(Function() f.Visible)
         Assert.That(f.ShowInTaskbar, [Is].True)
+
+        ' mentre una scansione attende il blocco tenuto da un'altra, Esci chiede conferma
+        Dim blocco As Mutex = Nothing
+        Assert.That(Db.TentaAvviareScansione(0, blocco), [Is].True)
+        Try
+            Dim visti = ConDialoghi(Sub()
+                                        f.mnuScansionaOra.PerformClick()
+                                        f.mnuEsci.PerformClick()
+                                        Attendi(Function() Not f.bgwScansione.IsBusy)
+                                    End Sub, Rispondi(DialogResult.No), Rispondi(DialogResult.OK))
+            Assert.That(visti(0), Does.Contain("Scansione in corso. Uscire comunque?"))
+            Assert.That(visti(1), Does.Contain("Un'altra scansione e' gia' in corso"))
+            Assert.That(f.IsDisposed, [Is].False)
+        Finally
+            Db.RilasciaScansione(blocco)
+        End Try
 
         ' Esci chiude davvero
         f.mnuEsci.PerformClick()
