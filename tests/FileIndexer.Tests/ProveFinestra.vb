@@ -92,6 +92,8 @@ Public Class ProveFinestra
         Archivio.InserisciPath(radice, True)
         Archivio.InserisciPath(Path.Combine(radice, "manca"), True)
         Dim f = Apri()
+        Dim fasi As New List(Of String)
+        AddHandler f.bgwScansione.ProgressChanged, Sub() fasi.Add(f.lblStato.Text)
 
         ' la cartella mancante si nomina e si salta dopo la conferma
         Scansiona(f, Sub(d)
@@ -99,6 +101,7 @@ Public Class ProveFinestra
                          d.DialogResult = DialogResult.Yes
                      End Sub)
         Assert.That(f.lblStato.Text, Does.Contain(": 3 file, 3 nuovi, 0 rimossi, 1 documenti letti."))
+        Assert.That(fasi, Does.Contain("3 file - 3 nuovi - 2 cartelle").And.Contain("Lettura documenti: 2 di 2"))
         Assert.That(f.lblConteggio.Text, [Is].EqualTo("Record nel database: 3"))
         Dim riga = Archivio.Cerca("bilancio", "Contenuto", 10).Rows.Cast(Of DataRow).Single()
         Assert.That(riga("NomeFile"), [Is].EqualTo("relazione.docx"))
