@@ -208,15 +208,16 @@ Public Module Archivio
     End Function
 
     ''' <summary>
-    ''' Selects every path strictly below cartella by string range. ']' is the character right
-    ''' after '\', so "C:\Docs" gives "&gt;= C:\Docs\" and "&lt; C:\Docs]", which takes
-    ''' "C:\Docs\a.txt" but not "C:\Docs" itself or "C:\Docs2\a.txt". This assumes a bytewise,
-    ''' case-sensitive comparison of Path. cartella must not be Nothing.
+    ''' Selects every path strictly below cartella by string range, from the separator to the
+    ''' character right after it (on Windows '\' and ']'), so "C:\Docs" gives "&gt;= C:\Docs\"
+    ''' and "&lt; C:\Docs]", which takes "C:\Docs\a.txt" but not "C:\Docs" itself or
+    ''' "C:\Docs2\a.txt". This assumes a bytewise, case-sensitive comparison of Path. cartella
+    ''' must not be Nothing.
     ''' </summary>
     Private Sub AggiungiIntervalloSottoalbero(ByVal cmd As SQLiteCommand, ByVal cartella As String)
         Dim base As String = cartella.TrimEnd(Path.DirectorySeparatorChar)
-        cmd.Parameters.AddWithValue("@da", base & "\")
-        cmd.Parameters.AddWithValue("@a", base & "]")
+        cmd.Parameters.AddWithValue("@da", base & Path.DirectorySeparatorChar)
+        cmd.Parameters.AddWithValue("@a", base & ChrW(AscW(Path.DirectorySeparatorChar) + 1))
     End Sub
 
     Public Function Cerca(ByVal testo As String, ByVal campo As String, ByVal maxRighe As Integer,

@@ -35,13 +35,13 @@ Public Module Percorsi
     ''' <summary>Unisce cartella e nome, senza raddoppiare il separatore finale della cartella.</summary>
     Public Function Unisci(cartella As String, nome As String) As String
 
-        ' cartella must not be Nothing. An empty folder gives a leading backslash: "" and "a.txt"
-        ' yield "\a.txt".
-        If cartella.Length > 0 AndAlso cartella(cartella.Length - 1) = "\"c Then
+        ' cartella must not be Nothing. An empty folder gives a leading separator: "" and "a.txt"
+        ' yield "\a.txt" on Windows.
+        If cartella.Length > 0 AndAlso cartella(cartella.Length - 1) = IO.Path.DirectorySeparatorChar Then
             Return cartella & nome
         End If
 
-        Return cartella & "\" & nome
+        Return cartella & IO.Path.DirectorySeparatorChar & nome
     End Function
 
 End Module

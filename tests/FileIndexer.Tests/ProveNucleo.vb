@@ -28,15 +28,17 @@ Public Class ProveNucleo
     Public Sub Archivio_RadiceDiUnitaESottoalbero()
         Assert.That(Archivio.RadiceDiUnita(""), [Is].True)
         Assert.That(Archivio.RadiceDiUnita("C:"), [Is].True)
-        Assert.That(Archivio.RadiceDiUnita("C:\Docs"), [Is].False)
+        Dim docs = Path.Combine(Path.GetTempPath(), "Docs")
+        Assert.That(Archivio.RadiceDiUnita(docs), [Is].False)
 
-        Riga("a.txt", "C:\Docs\a.txt")
-        Riga("b.txt", "C:\Docs\sotto\b.txt")
-        Riga("c.txt", "C:\Docs2\c.txt")
-        Riga("Docs", "C:\Docs")
-        Assert.That(Percorsi(Archivio.Cerca("", "Tutti", 0, "C:\Docs")), [Is].EqualTo({"C:\Docs\a.txt", "C:\Docs\sotto\b.txt"}))
+        Riga("a.txt", Path.Combine(docs, "a.txt"))
+        Riga("b.txt", Path.Combine(docs, "sotto", "b.txt"))
+        Riga("c.txt", Path.Combine(docs & "2", "c.txt"))
+        Riga("Docs", docs)
+        Assert.That(Percorsi(Archivio.Cerca("", "Tutti", 0, docs & Path.DirectorySeparatorChar)),
+                    [Is].EqualTo({Path.Combine(docs, "a.txt"), Path.Combine(docs, "sotto", "b.txt")}))
         Assert.That(Archivio.RimuoviSottoalbero("C:"), [Is].EqualTo(0))
-        Assert.That(Archivio.RimuoviSottoalbero("C:\Docs"), [Is].EqualTo(2))
+        Assert.That(Archivio.RimuoviSottoalbero(docs), [Is].EqualTo(2))
         Assert.That(Archivio.ContaRecord(), [Is].EqualTo(2))
     End Sub
 
@@ -59,8 +61,9 @@ Public Class ProveNucleo
         Assert.That(FileIndexer.Percorsi.Esteso("\\server\quota\a.txt"), [Is].EqualTo("\\?\UNC\server\quota\a.txt"))
         Assert.That(FileIndexer.Percorsi.Esteso("\\?\C:\a"), [Is].EqualTo("\\?\C:\a"))
         Assert.That(FileIndexer.Percorsi.Esteso("relativo\a"), [Is].EqualTo("relativo\a"))
-        Assert.That(FileIndexer.Percorsi.Unisci("C:\Dati\", "a.txt"), [Is].EqualTo("C:\Dati\a.txt"))
-        Assert.That(FileIndexer.Percorsi.Unisci("C:\Dati", "a.txt"), [Is].EqualTo("C:\Dati\a.txt"))
+        Dim dati = Path.Combine(Path.GetTempPath(), "Dati")
+        Assert.That(FileIndexer.Percorsi.Unisci(dati & Path.DirectorySeparatorChar, "a.txt"), [Is].EqualTo(Path.Combine(dati, "a.txt")))
+        Assert.That(FileIndexer.Percorsi.Unisci(dati, "a.txt"), [Is].EqualTo(Path.Combine(dati, "a.txt")))
     End Sub
 
     <Test>

@@ -105,7 +105,19 @@ Public Class ProveServizio
     <Test>
     Public Sub J12_CreazioneEliminazioneRinominaECartellaNuova()
         Avvia()
-        Dim cartella = Sorveglia("sorvegliata")
+        ' file gia' presenti, che indicizza la scansione pianificata
+        Dim cartella = NuovaCartella("sorvegliata")
+        Dim scansionato = Path.Combine(cartella, "a.txt")
+        Dim daRinominare = Path.Combine(Directory.CreateDirectory(Path.Combine(cartella, "sub")).FullName, "b.txt")
+        File.WriteAllText(scansionato, "a")
+        File.WriteAllText(daRinominare, "b")
+        Sql("INSERT INTO PathList (Path, Attivo) VALUES (@p, 1)", cartella)
+        AttendiRegistro("sorveglianza attiva su " & cartella)
+        AttendiRegistro("fine scansione completa pianificata: 2 file trovati, 2 aggiunti")
+        File.Delete(scansionato)
+        File.Move(daRinominare, Path.Combine(cartella, "sub", "c.txt"))
+        Attendi(Function() Righe(scansionato) = 0 AndAlso Righe(daRinominare) = 0 AndAlso Righe(Path.Combine(cartella, "sub", "c.txt")) = 1)
+
         Dim nuovo = Path.Combine(cartella, "nuovo.docx")
         ScriviOpenXml(nuovo, "ordine fornitore")
         Attendi(Function() Convert.ToString(Sql("SELECT Contenuto FROM FilePosition WHERE Path = @p", nuovo)) = "ordine fornitore")
@@ -121,7 +133,10 @@ Public Class ProveServizio
         Directory.CreateDirectory(Path.Combine(albero, "ramo"))
         File.WriteAllText(Path.Combine(albero, "ramo", "foglia.txt"), "x")
         AttendiRegistro("nuova cartella " & albero)
-        Attendi(Function() Convert.ToInt64(Sql("SELECT COUNT(*) FROM FilePosition WHERE NomeFile = 'foglia.txt'")) >= 1)
+        Attendi(Function() Righe(Path.Combine(albero, "ramo", "foglia.txt")) = 1)
+        ' una sola riga per ogni file sul disco
+        Threading.Thread.Sleep(1000)
+        Assert.That(Convert.ToInt64(Sql("SELECT COUNT(*) FROM FilePosition")), [Is].EqualTo(2))
     End Sub
 
     <Test>
