@@ -49,6 +49,9 @@ Public Class Form1
     ' La prima verifica della licenza avviene qui, sincrona, prima di mostrare il programma.
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles Me.Load
 
+        ' A recreated window handle (ShowInTaskbar under Mono) raises Load again: it runs once.
+        If iconaVassoio.Visible Then Return
+
         ' Alta risoluzione DPI: aggiustamenti di layout non gestiti dal designer.
         CorreggiScalaAltoDpi()
 
@@ -321,8 +324,8 @@ Public Class Form1
 
     ' Ridotto a icona: il processo resta in vita ma l'applicazione scompare dalla barra.
     Private Sub NascondiNelVassoio()
-        Me.Hide()
         ShowInTaskbar = False
+        Me.Hide()
 
         ' The reminder balloon is shown once per session.
         If Not _avvisoVassoioMostrato Then

@@ -154,15 +154,27 @@ Public Class ProveFinestra
 
     <Test>
     Public Sub J4_RicercaPerCampoConAsteriscoCartellaEInvio()
-        Inserisci("C:\Docs\lettera.doc", "C:\Docs\sub\listino.xls", "C:\Altro\lettera2.doc")
-        Archivio.AggiornaContenuto("C:\Altro\lettera2.doc", "preventivo")
+        Dim docs = NuovaCartella("docs")
+        Dim sotto = Directory.CreateDirectory(Path.Combine(docs, "sub")).FullName
+        Dim altro = Path.Combine(NuovaCartella("altro"), "lettera2.doc")
+        Inserisci(Path.Combine(docs, "lettera.doc"), Path.Combine(sotto, "listino.xls"), altro)
+        Archivio.AggiornaContenuto(altro, "preventivo")
         Dim f = Apri()
 
         Assert.That(Cerca(f, "let*doc", f.rbNomeFile).Rows.Count, [Is].EqualTo(2))
         Assert.That(f.lblConteggio.Text, [Is].EqualTo("Risultati: 2"))
-        Assert.That(Cerca(f, "l", f.rbNomeFile, "C:\Docs").Rows.Count, [Is].EqualTo(2))
-        Assert.That(f.lblConteggio.Text, [Is].EqualTo("Risultati: 2 in C:\Docs e sottocartelle"))
-        Assert.That(Cerca(f, "preventivo", f.rbContenuto).Rows(0)("Path"), [Is].EqualTo("C:\Altro\lettera2.doc"))
+        Assert.That(Cerca(f, "l", f.rbNomeFile, docs).Rows.Count, [Is].EqualTo(2))
+        Assert.That(f.lblConteggio.Text, [Is].EqualTo("Risultati: 2 in " & docs & " e sottocartelle"))
+        ' la sottocartella scelta con "..."
+        f.txtCartellaRicerca.Text = ""
+        ConDialoghi(Sub() f.btnSfogliaCartellaRicerca.PerformClick(),
+                    Sub(d)
+                        f.fbdCartellaRicerca.SelectedPath = sotto
+                        d.DialogResult = DialogResult.OK
+                    End Sub)
+        f.btnCerca.PerformClick()
+        Assert.That(f.lblConteggio.Text, [Is].EqualTo("Risultati: 1 in " & sotto & " e sottocartelle"))
+        Assert.That(Cerca(f, "preventivo", f.rbContenuto).Rows(0)("Path"), [Is].EqualTo(altro))
         Assert.That(Cerca(f, "preventivo", f.rbNomeFile).Rows.Count, [Is].EqualTo(0))
         Assert.That(Cerca(f, "preventivo", f.rbTutti).Rows.Count, [Is].EqualTo(1))
 
@@ -248,6 +260,10 @@ Public Class ProveFinestra
         f.mnuApri.PerformClick()
         Attendi(Function() f.Visible)
         Assert.That(f.ShowInTaskbar, [Is].True)
+        ' la finestra ricreata non ripete il Load: una sola voce Licenza...
+        Dim fine = Date.UtcNow.AddSeconds(1)
+        Attendi(Function() Date.UtcNow > fine)
+        Assert.That(f.menuVassoio.Items.Cast(Of ToolStripItem).Count(Function(v) v.Text = "Licenza..."), [Is].EqualTo(1))
 
         ' mentre una scansione attende il blocco tenuto da un'altra, Esci chiede conferma
         Dim blocco As Mutex = Nothing
