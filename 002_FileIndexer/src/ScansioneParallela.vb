@@ -238,8 +238,7 @@ Public NotInheritable Class ScansioneParallela
                         comando.Parameters("@dm").Value = Archivio.TestoData(voce.Modifica)
                     Next
                     If aggiorna.ExecuteNonQuery() = 0 Then
-                        ' Il nome e' quanto segue l'ultimo separatore del percorso.
-                        inserisci.Parameters("@n").Value = voce.Percorso.Substring(voce.Percorso.LastIndexOfAny({"\"c, "/"c}) + 1)
+                        inserisci.Parameters("@n").Value = IO.Path.GetFileName(voce.Percorso)
                         inserisci.ExecuteNonQuery()
                         Interlocked.Increment(conta.Inseriti)
                     End If
