@@ -385,7 +385,7 @@ Friend Module ArchivioOle
         If fat.Count = 0 Then Return Nothing
 
         ' The chain that starts at header offset 48 is read as the directory.
-        Dim directory As Byte() = LeggiCatena(dati, INTESTAZIONE, fat, primoFat, -1, dimSettore)
+        Dim directory As Byte() = LeggiCatena(dati, CInt(OffsetSettore(0, dimSettore)), fat, primoFat, -1, dimSettore)
         If directory Is Nothing OrElse directory.Length < 128 Then Return Nothing
 
         Dim primoRadice As Integer = -1
@@ -423,7 +423,7 @@ Friend Module ArchivioOle
         ' the main sector chain, and shorter ones from the mini stream.
         If dimFlusso >= dimMiniFat Then
             ' flusso normale nella catena principale dei settori
-            Return LeggiCatena(dati, INTESTAZIONE, fat, primoFlusso, dimFlusso, dimSettore)
+            Return LeggiCatena(dati, CInt(OffsetSettore(0, dimSettore)), fat, primoFlusso, dimFlusso, dimSettore)
         End If
 
         If primoRadice < 0 Then Return Nothing
@@ -432,7 +432,7 @@ Friend Module ArchivioOle
         ' e il flusso stesso letto a mini-settori
         Dim minifat As List(Of Integer) = LeggiCatenaInteri(dati, fat, primoMiniFat, dimSettore)
         ' Root size 0 means the whole chain is read without trimming.
-        Dim registro As Byte() = LeggiCatena(dati, INTESTAZIONE, fat, primoRadice, If(dimRadice > 0, dimRadice, -1L), dimSettore)
+        Dim registro As Byte() = LeggiCatena(dati, CInt(OffsetSettore(0, dimSettore)), fat, primoRadice, If(dimRadice > 0, dimRadice, -1L), dimSettore)
         If registro Is Nothing OrElse minifat.Count = 0 Then Return Nothing
 
         ' Mini sectors are counted from the start of the mini stream, which has no header, so
@@ -497,7 +497,7 @@ Friend Module ArchivioOle
     ''' a 32 bit.
     ''' </summary>
     Private Function LeggiCatenaInteri(dati As Byte(), fat As List(Of Integer), primo As Integer, dimSettore As Integer) As List(Of Integer)
-        Dim byteTesto As Byte() = LeggiCatena(dati, INTESTAZIONE, fat, primo, -1, dimSettore)
+        Dim byteTesto As Byte() = LeggiCatena(dati, CInt(OffsetSettore(0, dimSettore)), fat, primo, -1, dimSettore)
         Dim valori As New List(Of Integer)
         If byteTesto Is Nothing Then Return valori
         ' Trailing bytes that do not fill a whole integer are ignored.
@@ -545,9 +545,10 @@ Friend Module ArchivioOle
 
     Private Function OffsetSettore(settore As Integer, dimSettore As Integer) As Long
         If settore < 0 Then Return -1
-        ' Sector 0 starts right after the 512-byte header. With 512-byte sectors, sector 3
-        ' starts at 512 + 3 * 512 = 2048.
-        Return 512L + CLng(settore) * dimSettore
+        ' Sector 0 starts right after the header, which is padded to a whole sector: 512
+        ' bytes with 512-byte sectors, 4096 with 4096-byte ones. With 512-byte sectors,
+        ' sector 3 starts at 512 + 3 * 512 = 2048.
+        Return Math.Max(INTESTAZIONE, dimSettore) + CLng(settore) * dimSettore
     End Function
 
     ''' <summary>

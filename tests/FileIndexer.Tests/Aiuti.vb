@@ -121,31 +121,34 @@ Friend Module Aiuti
     End Function
 
     ''' <summary>
-    ''' Un file OLE (compound file, settori di 512 byte) con il solo flusso
-    ''' \x05SummaryInformation, di 4096 byte cosi' da stare nella catena principale.
+    ''' Un file OLE (compound file, settori di 512 byte o, con spostamento 12, di 4096
+    ''' byte) con il solo flusso \x05SummaryInformation, di 4096 byte cosi' da stare
+    ''' nella catena principale.
     ''' </summary>
-    Sub ScriviOle(percorso As String, parole As String)
+    Sub ScriviOle(percorso As String, parole As String, Optional spostamento As UShort = 9)
+        Dim dimSettore = 1 << spostamento
         Dim flussoDati = InsiemeProprieta(parole, 4096)
-        Dim settoriFlusso = flussoDati.Length \ 512
+        Dim settoriFlusso = flussoDati.Length \ dimSettore
         Dim fine As UInteger = &HFFFFFFFEUI, libero As UInteger = &HFFFFFFFFUI
         Dim uscita As New MemoryStream()
         Dim w As New BinaryWriter(uscita)
         ' intestazione
         w.Write(New Byte() {&HD0, &HCF, &H11, &HE0, &HA1, &HB1, &H1A, &HE1}) : w.Write(New Byte(15) {})
-        w.Write(CUShort(&H3E)) : w.Write(CUShort(3)) : w.Write(CUShort(&HFFFE)) : w.Write(CUShort(9)) : w.Write(CUShort(6))
-        w.Write(New Byte(5) {}) : w.Write(0) : w.Write(1) : w.Write(1) : w.Write(0) : w.Write(4096)
+        w.Write(CUShort(&H3E)) : w.Write(If(dimSettore = 512, CUShort(3), CUShort(4))) : w.Write(CUShort(&HFFFE)) : w.Write(spostamento) : w.Write(CUShort(6))
+        w.Write(New Byte(5) {}) : w.Write(If(dimSettore = 512, 0, 1)) : w.Write(1) : w.Write(1) : w.Write(0) : w.Write(4096)
         w.Write(fine) : w.Write(0) : w.Write(fine) : w.Write(0) : w.Write(0)
         For i = 1 To 108 : w.Write(libero) : Next
+        w.Write(New Byte(dimSettore - 513) {})
         ' settore 0: la FAT
         w.Write(CUInt(&HFFFFFFFDL)) : w.Write(fine)
         For s = 0 To settoriFlusso - 1
             w.Write(If(s = settoriFlusso - 1, fine, CUInt(s + 3)))
         Next
-        For i = settoriFlusso + 2 To 127 : w.Write(libero) : Next
+        For i = settoriFlusso + 2 To dimSettore \ 4 - 1 : w.Write(libero) : Next
         ' settore 1: la directory con la radice e il flusso
         VoceDirectory(w, "Root Entry", 5, 1, fine, 0)
         VoceDirectory(w, ChrW(5) & "SummaryInformation", 2, libero, 2, flussoDati.Length)
-        w.Write(New Byte(255) {})
+        w.Write(New Byte(dimSettore - 257) {})
         w.Write(flussoDati)
         File.WriteAllBytes(percorso, uscita.ToArray())
     End Sub

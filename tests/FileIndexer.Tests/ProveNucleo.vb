@@ -153,6 +153,7 @@ Public Class ProveNucleo
         Dim percorso = Function(nome As String) Path.Combine(cartella, nome)
         ScriviOle(percorso("lettera.doc"), "contratto affitto")
         ScriviOle(percorso("conti.XLS"), "bilancio 2026")
+        ScriviOle(percorso("settori4096.doc"), "versione quattro", 12)
         ScriviOpenXml(percorso("relazione.docx"), "riunione & verbale")
         ScriviOpenXml(percorso("tabella.xlsx"), "magazzino")
         ScriviPdf(percorso("manuale.pdf"), "(guida \(rapida\) utente)")
@@ -163,6 +164,7 @@ Public Class ProveNucleo
 
         Assert.That(Contenuto.EstraiParoleChiave(percorso("lettera.doc")), [Is].EqualTo("contratto affitto"))
         Assert.That(Contenuto.EstraiParoleChiave(percorso("conti.XLS")), [Is].EqualTo("bilancio 2026"))
+        Assert.That(Contenuto.EstraiParoleChiave(percorso("settori4096.doc")), [Is].EqualTo("versione quattro"))
         Assert.That(Contenuto.EstraiParoleChiave(percorso("relazione.docx")), [Is].EqualTo("riunione & verbale"))
         Assert.That(Contenuto.EstraiParoleChiave(percorso("tabella.xlsx")), [Is].EqualTo("magazzino"))
         Assert.That(Contenuto.EstraiParoleChiave(percorso("manuale.pdf")), [Is].EqualTo("guida (rapida) utente"))
