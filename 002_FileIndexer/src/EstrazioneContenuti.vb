@@ -177,12 +177,11 @@ Public NotInheritable Class EstrazioneContenuti
                         ' chiave non dà nulla.
 
                         Dim parole = Contenuto.EstraiParoleChiave(percorso)
-                        Interlocked.Increment(esaminati)
+                        ' Il valore restituito dall'incremento è il numero di questo
+                        ' documento, così che ogni multiplo di 25 venga avvisato una volta sola.
+                        Dim fatti = Interlocked.Increment(esaminati)
 
-                        ' Il contatore si legge una volta sola, così che il confronto e
-                        ' l'avviso usino lo stesso valore.
                         If avanzamento IsNot Nothing Then
-                            Dim fatti = Interlocked.Read(esaminati)
                             ' Only multiples of 25 trigger the callback. The call after the loop
                             ' reports the exact final count.
                             If fatti Mod 25 = 0 Then avanzamento(fatti, totaleGlobale)
