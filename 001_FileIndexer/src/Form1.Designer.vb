@@ -47,7 +47,7 @@ Partial Class Form1
         Me.btnSfogliaCartellaRicerca = New System.Windows.Forms.Button()
         Me.btnCerca = New System.Windows.Forms.Button()
         Me.btnMostraTutti = New System.Windows.Forms.Button()
-        Me.dgvRisultati2 = New System.Windows.Forms.DataGridView()
+        Me.dgvRisultati = New System.Windows.Forms.DataGridView()
         Me.colId = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.colNomeFile = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.colPath = New System.Windows.Forms.DataGridViewTextBoxColumn()
@@ -75,7 +75,7 @@ Partial Class Form1
         Me.iconaVassoio = New System.Windows.Forms.NotifyIcon(Me.components)
         Me.grpScansione.SuspendLayout()
         Me.grpRicerca.SuspendLayout()
-        CType(Me.dgvRisultati2, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.dgvRisultati, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.menuVassoio.SuspendLayout()
         Me.SuspendLayout()
         '
@@ -361,24 +361,24 @@ Partial Class Form1
         Me.btnMostraTutti.UseVisualStyleBackColor = True
         Me.btnMostraTutti.Visible = False
         '
-        'dgvRisultati2
+        'dgvRisultati
         '
-        Me.dgvRisultati2.AllowUserToAddRows = False
-        Me.dgvRisultati2.AllowUserToDeleteRows = False
-        Me.dgvRisultati2.Anchor = System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Right
-        Me.dgvRisultati2.AutoSizeColumnsMode = System.Windows.Forms.DataGridViewAutoSizeColumnsMode.Fill
-        Me.dgvRisultati2.ColumnHeadersHeight = 34
-        Me.dgvRisultati2.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.DisableResizing
-        Me.dgvRisultati2.Columns.AddRange(New System.Windows.Forms.DataGridViewColumn() {Me.colId, Me.colNomeFile, Me.colPath, Me.colNote, Me.colContenuto, Me.colDataCreazione, Me.colDataModifica})
-        Me.dgvRisultati2.Location = New System.Drawing.Point(18, 554)
-        Me.dgvRisultati2.Margin = New System.Windows.Forms.Padding(4)
-        Me.dgvRisultati2.MultiSelect = False
-        Me.dgvRisultati2.Name = "dgvRisultati2"
-        Me.dgvRisultati2.RowHeadersWidth = 62
-        Me.dgvRisultati2.RowHeadersWidthSizeMode = System.Windows.Forms.DataGridViewRowHeadersWidthSizeMode.DisableResizing
-        Me.dgvRisultati2.SelectionMode = System.Windows.Forms.DataGridViewSelectionMode.FullRowSelect
-        Me.dgvRisultati2.Size = New System.Drawing.Size(1500, 442)
-        Me.dgvRisultati2.TabIndex = 2
+        Me.dgvRisultati.AllowUserToAddRows = False
+        Me.dgvRisultati.AllowUserToDeleteRows = False
+        Me.dgvRisultati.Anchor = System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Right
+        Me.dgvRisultati.AutoSizeColumnsMode = System.Windows.Forms.DataGridViewAutoSizeColumnsMode.Fill
+        Me.dgvRisultati.ColumnHeadersHeight = 34
+        Me.dgvRisultati.ColumnHeadersHeightSizeMode = System.Windows.Forms.DataGridViewColumnHeadersHeightSizeMode.DisableResizing
+        Me.dgvRisultati.Columns.AddRange(New System.Windows.Forms.DataGridViewColumn() {Me.colId, Me.colNomeFile, Me.colPath, Me.colNote, Me.colContenuto, Me.colDataCreazione, Me.colDataModifica})
+        Me.dgvRisultati.Location = New System.Drawing.Point(18, 554)
+        Me.dgvRisultati.Margin = New System.Windows.Forms.Padding(4)
+        Me.dgvRisultati.MultiSelect = False
+        Me.dgvRisultati.Name = "dgvRisultati"
+        Me.dgvRisultati.RowHeadersWidth = 62
+        Me.dgvRisultati.RowHeadersWidthSizeMode = System.Windows.Forms.DataGridViewRowHeadersWidthSizeMode.DisableResizing
+        Me.dgvRisultati.SelectionMode = System.Windows.Forms.DataGridViewSelectionMode.FullRowSelect
+        Me.dgvRisultati.Size = New System.Drawing.Size(1500, 442)
+        Me.dgvRisultati.TabIndex = 2
         '
         'colId
         '
@@ -581,7 +581,7 @@ Partial Class Form1
         Me.ClientSize = New System.Drawing.Size(1536, 1083)
         Me.Controls.Add(Me.grpScansione)
         Me.Controls.Add(Me.grpRicerca)
-        Me.Controls.Add(Me.dgvRisultati2)
+        Me.Controls.Add(Me.dgvRisultati)
         Me.Controls.Add(Me.btnApriFile)
         Me.Controls.Add(Me.btnApriCartella)
         Me.Controls.Add(Me.btnSalvaNote)
@@ -597,7 +597,7 @@ Partial Class Form1
         Me.grpScansione.PerformLayout()
         Me.grpRicerca.ResumeLayout(False)
         Me.grpRicerca.PerformLayout()
-        CType(Me.dgvRisultati2, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.dgvRisultati, System.ComponentModel.ISupportInitialize).EndInit()
         Me.menuVassoio.ResumeLayout(False)
         Me.ResumeLayout(False)
         Me.PerformLayout()
@@ -628,7 +628,7 @@ Partial Class Form1
     Friend WithEvents btnSfogliaCartellaRicerca As Button
     Friend WithEvents btnCerca As Button
     Friend WithEvents btnMostraTutti As Button
-    Friend WithEvents dgvRisultati2 As DataGridView
+    Friend WithEvents dgvRisultati As DataGridView
     Friend WithEvents colId As DataGridViewTextBoxColumn
     Friend WithEvents colNomeFile As DataGridViewTextBoxColumn
     Friend WithEvents colPath As DataGridViewTextBoxColumn

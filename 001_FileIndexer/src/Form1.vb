@@ -835,9 +835,9 @@ Public Class Form1
                                  txtCartellaRicerca.Text.Trim())
 
             ' I dati vengono caricati in blocco sospendendo il layout della griglia.
-            dgvRisultati2.SuspendLayout()
-            dgvRisultati2.DataSource = _dt
-            dgvRisultati2.ResumeLayout()
+            dgvRisultati.SuspendLayout()
+            dgvRisultati.DataSource = _dt
+            dgvRisultati.ResumeLayout()
 
             Dim messaggio = String.Format("Risultati: {0:N0}", _dt.Rows.Count)
             If txtCartellaRicerca.Text.Trim().Length > 0 Then
@@ -897,10 +897,10 @@ Public Class Form1
 
     ' Percorso del file nella riga corrente (terza colonna della griglia).
     Private Function PercorsoSelezionato() As String
-        If dgvRisultati2.CurrentRow Is Nothing Then Return Nothing
+        If dgvRisultati.CurrentRow Is Nothing Then Return Nothing
         ' Index 2 is colPath, because the columns are ID, NomeFile, Path. The hidden ID column
         ' still takes index 0.
-        Dim cella = dgvRisultati2.CurrentRow.Cells(2)
+        Dim cella = dgvRisultati.CurrentRow.Cells(2)
         If cella Is Nothing OrElse cella.Value Is Nothing Then Return Nothing
         Return Convert.ToString(cella.Value)
     End Function
@@ -909,7 +909,7 @@ Public Class Form1
         ApriFileSelezionato()
     End Sub
 
-    Private Sub dgvRisultati2_CellDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvRisultati2.CellDoubleClick
+    Private Sub dgvRisultati_CellDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles dgvRisultati.CellDoubleClick
         ' Il doppio clic sulle note e' riservato alla modifica, non deve scatenare l'apertura del file.
         If e.RowIndex >= 0 AndAlso e.ColumnIndex <> colNote.Index Then ApriFileSelezionato()
     End Sub
@@ -963,7 +963,7 @@ Public Class Form1
 
         ' EndEdit commits a cell still being edited into the DataTable, so its row is Modified
         ' before the loop checks it.
-        dgvRisultati2.EndEdit()
+        dgvRisultati.EndEdit()
 
         Dim aggiornati As Integer = 0
         Try

@@ -143,7 +143,7 @@ Public Class ProveFinestra
         f.txtRicerca.Text = testo
         f.txtCartellaRicerca.Text = cartella
         f.btnCerca.PerformClick()
-        Return DirectCast(f.dgvRisultati2.DataSource, DataTable)
+        Return DirectCast(f.dgvRisultati.DataSource, DataTable)
     End Function
 
     Private Shared Sub Inserisci(ParamArray percorsi As String())
@@ -210,9 +210,9 @@ Public Class ProveFinestra
         Inserisci("C:\Docs\a.txt", "C:\Docs\b.txt")
         Dim f = Apri()
         Dim tabella = Cerca(f, "", f.rbNomeFile)
-        f.dgvRisultati2.CurrentCell = f.dgvRisultati2.Rows(1).Cells(f.colNote.Index)
-        f.dgvRisultati2.BeginEdit(True)
-        f.dgvRisultati2.EditingControl.Text = "da rivedere"
+        f.dgvRisultati.CurrentCell = f.dgvRisultati.Rows(1).Cells(f.colNote.Index)
+        f.dgvRisultati.BeginEdit(True)
+        f.dgvRisultati.EditingControl.Text = "da rivedere"
         f.btnSalvaNote.PerformClick()
         Assert.That(f.lblConteggio.Text, [Is].EqualTo("Note salvate: 1"))
         Assert.That(Archivio.Cerca("rivedere", "Note", 10).Rows(0)("Path"), [Is].EqualTo("C:\Docs\b.txt"))
@@ -230,12 +230,12 @@ Public Class ProveFinestra
         Dim f = Apri()
         Cerca(f, "", f.rbNomeFile)
 
-        f.dgvRisultati2.CurrentCell = f.dgvRisultati2.Rows(0).Cells(1)
+        f.dgvRisultati.CurrentCell = f.dgvRisultati.Rows(0).Cells(1)
         f.btnApriCartella.PerformClick()
         Attendi(Function() File.Exists(registro))
         Assert.That(File.ReadAllText(registro), Does.Contain("/select," & presente))
 
-        f.dgvRisultati2.CurrentCell = f.dgvRisultati2.Rows(1).Cells(1)
+        f.dgvRisultati.CurrentCell = f.dgvRisultati.Rows(1).Cells(1)
         Dim visti = ConDialoghi(Sub() f.btnApriFile.PerformClick(), Rispondi(DialogResult.OK))
         Assert.That(visti.Single(), Does.StartWith("File non trovato"))
     End Sub
