@@ -173,7 +173,7 @@ Public Class Form1
 
         Dim testo As String
         If Licenza.Stato = StatoLicenza.ProvaScaduta Then
-            testo = "Il periodo di prova di " & (30).ToString() & " giorni e' terminato." & vbCrLf & vbCrLf &
+            testo = "Il periodo di prova di " & Licenza.GIORNI_PROVA.ToString() & " giorni e' terminato." & vbCrLf & vbCrLf &
                     "Per continuare a usare FileIndexer inserisci il codice di attivazione. " &
                     "Se non l'hai ancora, registrati: lo riceverai per email dopo aver confermato l'indirizzo." & vbCrLf & vbCrLf &
                     "L'indice resta sul computer e torna utilizzabile appena attivi la licenza."
@@ -330,7 +330,7 @@ Public Class Form1
         ' The reminder balloon is shown once per session.
         If Not _avvisoVassoioMostrato Then
             _avvisoVassoioMostrato = True
-            iconaVassoio.ShowBalloonTip(MAX_RIGHE_RISULTATO, "FileIndexer",
+            iconaVassoio.ShowBalloonTip(5000, "FileIndexer",
                                         "L'applicazione resta in esecuzione qui. Doppio clic per riaprirla, " &
                                         "'Esci' dal menu per chiuderla.", ToolTipIcon.Info)
         End If
@@ -801,7 +801,7 @@ Public Class Form1
             ' The balloon is used only when the window is hidden in the tray, where the label
             ' cannot be seen.
             If Not Me.Visible Then
-                iconaVassoio.ShowBalloonTip(MAX_RIGHE_RISULTATO, "Scansione completata",
+                iconaVassoio.ShowBalloonTip(5000, "Scansione completata",
                                             String.Format("{0:N0} file indicizzati, {1:N0} nuovi.",
                                                           esito.FileTrovati, esito.FileInseriti),
                                             ToolTipIcon.Info)
