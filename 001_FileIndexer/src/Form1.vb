@@ -628,8 +628,7 @@ Public Class Form1
         If chkTutteLeUnita.Checked Then
 
             ' Radici di tutte le unita' fisse pronte; quelle che non rispondono si saltano.
-            Dim drives = DriveInfo.GetDrives()
-            For Each drive In drives
+            For Each drive In DriveInfo.GetDrives()
                 Try
                     ' A drive whose properties throw is skipped by the empty Catch.
                     If drive.IsReady AndAlso drive.DriveType = DriveType.Fixed Then
