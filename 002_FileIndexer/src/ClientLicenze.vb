@@ -376,8 +376,8 @@ Friend Module ArchivioOle
         If dimSettore < 128 OrElse dimSettore > 65536 Then Return Nothing
         If dimMini < 16 OrElse dimMini > dimSettore Then Return Nothing
 
-        Dim primoFat As Integer = BitConverter.ToInt32(dati, 48)
-        Dim dimMiniFat As Integer = BitConverter.ToInt32(dati, 56)
+        Dim primoDirectory As Integer = BitConverter.ToInt32(dati, 48)
+        Dim sogliaMini As Integer = BitConverter.ToInt32(dati, 56)
         Dim primoMiniFat As Integer = BitConverter.ToInt32(dati, 60)
         Dim primoDifat As Integer = BitConverter.ToInt32(dati, 68)
 
@@ -385,7 +385,7 @@ Friend Module ArchivioOle
         If fat.Count = 0 Then Return Nothing
 
         ' The chain that starts at header offset 48 is read as the directory.
-        Dim directory As Byte() = LeggiCatena(dati, CInt(OffsetSettore(0, dimSettore)), fat, primoFat, -1, dimSettore)
+        Dim directory As Byte() = LeggiCatena(dati, CInt(OffsetSettore(0, dimSettore)), fat, primoDirectory, -1, dimSettore)
         If directory Is Nothing OrElse directory.Length < 128 Then Return Nothing
 
         Dim primoRadice As Integer = -1
@@ -421,7 +421,7 @@ Friend Module ArchivioOle
 
         ' The threshold comes from header offset 56. Streams at least that long are read from
         ' the main sector chain, and shorter ones from the mini stream.
-        If dimFlusso >= dimMiniFat Then
+        If dimFlusso >= sogliaMini Then
             ' flusso normale nella catena principale dei settori
             Return LeggiCatena(dati, CInt(OffsetSettore(0, dimSettore)), fat, primoFlusso, dimFlusso, dimSettore)
         End If
@@ -432,12 +432,12 @@ Friend Module ArchivioOle
         ' e il flusso stesso letto a mini-settori
         Dim minifat As List(Of Integer) = LeggiCatenaInteri(dati, fat, primoMiniFat, dimSettore)
         ' Root size 0 means the whole chain is read without trimming.
-        Dim registro As Byte() = LeggiCatena(dati, CInt(OffsetSettore(0, dimSettore)), fat, primoRadice, If(dimRadice > 0, dimRadice, -1L), dimSettore)
-        If registro Is Nothing OrElse minifat.Count = 0 Then Return Nothing
+        Dim miniFlusso As Byte() = LeggiCatena(dati, CInt(OffsetSettore(0, dimSettore)), fat, primoRadice, If(dimRadice > 0, dimRadice, -1L), dimSettore)
+        If miniFlusso Is Nothing OrElse minifat.Count = 0 Then Return Nothing
 
         ' Mini sectors are counted from the start of the mini stream, which has no header, so
         ' the base offset is 0.
-        Return LeggiCatena(registro, 0, minifat, primoFlusso, dimFlusso, dimMini)
+        Return LeggiCatena(miniFlusso, 0, minifat, primoFlusso, dimFlusso, dimMini)
     End Function
 
     ''' <summary>
@@ -497,12 +497,12 @@ Friend Module ArchivioOle
     ''' a 32 bit.
     ''' </summary>
     Private Function LeggiCatenaInteri(dati As Byte(), fat As List(Of Integer), primo As Integer, dimSettore As Integer) As List(Of Integer)
-        Dim byteTesto As Byte() = LeggiCatena(dati, CInt(OffsetSettore(0, dimSettore)), fat, primo, -1, dimSettore)
+        Dim byteCatena As Byte() = LeggiCatena(dati, CInt(OffsetSettore(0, dimSettore)), fat, primo, -1, dimSettore)
         Dim valori As New List(Of Integer)
-        If byteTesto Is Nothing Then Return valori
+        If byteCatena Is Nothing Then Return valori
         ' Trailing bytes that do not fill a whole integer are ignored.
-        For i As Integer = 0 To byteTesto.Length - 4 Step 4
-            valori.Add(BitConverter.ToInt32(byteTesto, i))
+        For i As Integer = 0 To byteCatena.Length - 4 Step 4
+            valori.Add(BitConverter.ToInt32(byteCatena, i))
         Next
         Return valori
     End Function
