@@ -68,7 +68,7 @@ Public NotInheritable Class EstrazioneContenuti
 
         ' Le estensioni dei documenti di cui si estrae il contenuto. Gli altri formati
         ' restano ricercabili per nome.
-        Dim portabili As String() = ".doc,.docx,.pdf,.txt,.xls,.xlsx".Split(","c)
+        Dim estensioni As String() = ".doc,.docx,.pdf,.txt,.xls,.xlsx".Split(","c)
         Dim tetto = LeggiTetto()
         Dim documenti As New List(Of String)
         For Each radice In radici
@@ -77,7 +77,7 @@ Public NotInheritable Class EstrazioneContenuti
             If documenti.Count >= tetto Then Exit For
             ' Each root gets only the remaining quota, so the list never exceeds the cap. With a
             ' cap of 20000 and 18000 already listed, the next root adds at most 2000.
-            documenti.AddRange(Archivio.ElencaDaEsaminare(radice, portabili, tetto - documenti.Count))
+            documenti.AddRange(Archivio.ElencaDaEsaminare(radice, estensioni, tetto - documenti.Count))
         Next
         ' Returns before the writer task and buffer exist. The progress callback is never invoked
         ' in this case.
