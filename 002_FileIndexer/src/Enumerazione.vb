@@ -74,17 +74,17 @@ Public Module Enumerazione
 
         Try
             Do
-                Dim nomeArchivio = dati.Nome
+                Dim nomeVoce = dati.Nome
                 ' Continue Do jumps to the Loop While test, so FindNextFileW still advances past
                 ' "." and "..".
-                If nomeArchivio = "." OrElse nomeArchivio = ".." Then Continue Do
+                If nomeVoce = "." OrElse nomeVoce = ".." Then Continue Do
 
                 If (dati.Attributi And ATTRIBUTO_CARTELLA) <> 0 Then
                     ' Giunzioni e collegamenti simbolici non vengono seguiti.
-                    If Not Collegamento(dati) Then risultato.Sottocartelle.Add(Percorsi.Unisci(cartella, nomeArchivio))
+                    If Not Collegamento(dati) Then risultato.Sottocartelle.Add(Percorsi.Unisci(cartella, nomeVoce))
                 Else
                     risultato.FileTrovati.Add(New VoceFile With {
-                        .Percorso = Percorsi.Unisci(cartella, nomeArchivio),
+                        .Percorso = Percorsi.Unisci(cartella, nomeVoce),
                         .Creazione = DaFileTime(dati.CreazioneAlta, dati.CreazioneBassa),
                         .Modifica = DaFileTime(dati.ScritturaAlta, dati.ScritturaBassa)
                     })
