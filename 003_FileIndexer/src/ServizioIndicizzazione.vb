@@ -130,14 +130,14 @@ Public Class ServizioIndicizzazione
 
             ' Scansione completa periodica; il primo giro parte dopo un breve ritardo
             ' per non pesare sul disco subito dopo l'avvio.
-            Dim minutiScansione As Long = LeggiIntero("MinutiScansioneCompleta", 360) * 60L * 1000L
+            Dim intervalloScansione As Long = LeggiIntero("MinutiScansioneCompleta", 360) * 60L * 1000L
             Dim ritardoPrimoGiro As Long = LeggiIntero("SecondiRitardoScansioneIniziale", 20) * 1000L
 
             ' Zero or negative disables repetition: -1 is Timeout.Infinite, so only the first run
             ' after ritardoPrimoGiro happens.
-            If minutiScansione <= 0 Then minutiScansione = -1
+            If intervalloScansione <= 0 Then intervalloScansione = -1
             _timerScansione = New Timer(AddressOf ScansioneCompletaPianificata, Nothing,
-                ritardoPrimoGiro, minutiScansione)
+                ritardoPrimoGiro, intervalloScansione)
 
             Registro.Scrivi("servizio avviato")
         Catch ex As Exception
@@ -525,13 +525,13 @@ Public Class ServizioIndicizzazione
     Private Sub RiprovaScansionePresto()
         Try
             Dim minutiRitento As Integer = LeggiIntero("MinutiRitentoScansione", 5)
-            Dim minutiScansione As Long = LeggiIntero("MinutiScansioneCompleta", 360) * 60L * 1000L
-            If minutiScansione <= 0 Then minutiScansione = -1
+            Dim intervalloScansione As Long = LeggiIntero("MinutiScansioneCompleta", 360) * 60L * 1000L
+            If intervalloScansione <= 0 Then intervalloScansione = -1
             If _timerScansione IsNot Nothing Then
                 ' Change resets both delay and period, so the schedule restarts from the retry.
                 ' With the defaults, the retry comes in 300,000 ms, then every 21,600,000 ms. Both
                 ' values are reread, so edited settings apply.
-                _timerScansione.Change(minutiRitento * 60L * 1000L, minutiScansione)
+                _timerScansione.Change(minutiRitento * 60L * 1000L, intervalloScansione)
                 Registro.Scrivi("scansione completa ritentata fra " & minutiRitento.ToString() & " minuti")
             End If
         Catch ex As Exception
