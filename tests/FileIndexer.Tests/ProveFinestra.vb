@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
-''' I lavori della finestra (J1-J10), con la vera Form1 sotto Xvfb e il sostituto del
+''' I lavori della finestra, con la vera Form1 sotto Xvfb e il sostituto del
 ''' servizio licenze in ascolto (SOLLAZO_LICENZE_URL).
 ''' </summary>
 <TestFixture, Apartment(ApartmentState.STA), NonParallelizable>
@@ -39,7 +39,7 @@ Public Class ProveFinestra
     End Sub
 
     <Test>
-    Public Sub J1_AvvioMostraStatoDellaProvaEConteggio()
+    Public Sub AvvioMostraStatoDellaProvaEConteggio()
         Dim f = Apri()
         Assert.That(f.Text, [Is].EqualTo("FileIndexer - versione dimostrativa, 30 giorni rimanenti"))
         Assert.That(f.lblConteggio.Text, [Is].EqualTo("Record nel database: 0"))
@@ -49,7 +49,7 @@ Public Class ProveFinestra
     End Sub
 
     <Test>
-    Public Sub J2_ElencoCartelle_AggiungiRifiutaDoppioneModificaSpuntaRimuovi()
+    Public Sub ElencoCartelle_AggiungiRifiutaDoppioneModificaSpuntaRimuovi()
         Dim prima = NuovaCartella("elenco")
         Dim seconda = NuovaCartella("elenco")
         Dim f = Apri()
@@ -83,7 +83,7 @@ Public Class ProveFinestra
     End Sub
 
     <Test>
-    Public Sub J3_ScansioneIndicizzaRimuoveSvuotaEAnnulla()
+    Public Sub ScansioneIndicizzaRimuoveSvuotaEAnnulla()
         Dim radice = NuovaCartella("scansione")
         Directory.CreateDirectory(Path.Combine(radice, "sotto"))
         File.WriteAllText(Path.Combine(radice, "uno.txt"), "1")
@@ -153,7 +153,7 @@ Public Class ProveFinestra
     End Sub
 
     <Test>
-    Public Sub J4_RicercaPerCampoConAsteriscoCartellaEInvio()
+    Public Sub RicercaPerCampoConAsteriscoCartellaEInvio()
         Dim docs = NuovaCartella("docs")
         Dim sotto = Directory.CreateDirectory(Path.Combine(docs, "sub")).FullName
         Dim altro = Path.Combine(NuovaCartella("altro"), "lettera2.doc")
@@ -188,7 +188,7 @@ Public Class ProveFinestra
     End Sub
 
     <Test>
-    Public Sub J4_RicercaOltreIlLimiteAvvisa()
+    Public Sub RicercaOltreIlLimiteAvvisa()
         Using cn = Db.Apri(), transazione = cn.BeginTransaction(), cmd = cn.CreateCommand()
             cmd.CommandText = "INSERT INTO FilePosition (NomeFile, Path) VALUES (@n, @p)"
             Dim n = cmd.Parameters.Add("@n", DbType.String)
@@ -206,7 +206,7 @@ Public Class ProveFinestra
     End Sub
 
     <Test>
-    Public Sub J5_SalvaNoteSalvaLeRigheModificate()
+    Public Sub SalvaNoteSalvaLeRigheModificate()
         Inserisci("C:\Docs\a.txt", "C:\Docs\b.txt")
         Dim f = Apri()
         Dim tabella = Cerca(f, "", f.rbNomeFile)
@@ -219,7 +219,7 @@ Public Class ProveFinestra
     End Sub
 
     <Test>
-    Public Sub J6_ApriCartellaContenitoreEFileScomparso()
+    Public Sub ApriCartellaContenitoreEFileScomparso()
         Dim cartella = NuovaCartella("apri")
         Dim presente = Path.Combine(cartella, "presente.txt")
         File.WriteAllText(presente, "x")
@@ -241,7 +241,7 @@ Public Class ProveFinestra
     End Sub
 
     <Test>
-    Public Sub J7_VassoioNascondeRiapreEdEsce()
+    Public Sub VassoioNascondeRiapreEdEsce()
         Archivio.InserisciPath(NuovaCartella("vassoio"), True)
         Dim f = Apri()
         ' la X riduce nel vassoio
@@ -287,7 +287,7 @@ Public Class ProveFinestra
     End Sub
 
     <Test>
-    Public Sub J8_AttivazioneCodiceVuotoNonInviaCodiceRifiutatoMostraIlServizio()
+    Public Sub AttivazioneCodiceVuotoNonInviaCodiceRifiutatoMostraIlServizio()
         Dim f = Apri()
         Dim errori As New List(Of String)
         ConDialoghi(Sub() f.btnLicenza.PerformClick(),
@@ -311,7 +311,7 @@ Public Class ProveFinestra
     End Sub
 
     <Test>
-    Public Sub J9_RegistrazioneControllaICampiEMostraLaRisposta()
+    Public Sub RegistrazioneControllaICampiEMostraLaRisposta()
         Dim f = Apri()
         Dim esiti As New List(Of String)
         ConDialoghi(Sub() f.btnLicenza.PerformClick(),
@@ -351,7 +351,7 @@ Public Class ProveFinestra
     End Sub
 
     <Test>
-    Public Sub J10_ControlloProva_VerificaRiuscitaFermaIControlli_FallitaRiprova()
+    Public Sub ControlloProva_VerificaRiuscitaFermaIControlli_FallitaRiprova()
         Dim controlla = GetType(ControlloProva).GetMethod("Controlla", BindingFlags.NonPublic Or BindingFlags.Instance)
         Dim raggiunto = False
         Dim verificato As EsitoServizio = Nothing

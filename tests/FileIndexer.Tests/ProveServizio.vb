@@ -3,7 +3,7 @@ Imports System.Data.SQLite
 Imports System.ServiceProcess
 
 ''' <summary>
-''' I lavori del servizio (J11-J15): FileIndexerService.exe /console come processo, in
+''' I lavori del servizio: FileIndexerService.exe /console come processo, in
 ''' una copia della cartella dei programmi con il suo database e intervalli brevi.
 ''' </summary>
 <TestFixture, NonParallelizable>
@@ -92,7 +92,7 @@ Public Class ProveServizio
     End Sub
 
     <Test>
-    Public Sub J11_AvvioEArrestoDallaConsole()
+    Public Sub AvvioEArrestoDallaConsole()
         Avvia()
         Attendi(Function() Uscita().Contains("Registro: "))
         StringAssert.Contains("Database: " & Path.Combine(_cartella, "FileIndex.db"), Uscita())
@@ -103,7 +103,7 @@ Public Class ProveServizio
     End Sub
 
     <Test>
-    Public Sub J12_CreazioneEliminazioneRinominaECartellaNuova()
+    Public Sub CreazioneEliminazioneRinominaECartellaNuova()
         Avvia()
         ' file gia' presenti, che indicizza la scansione pianificata
         Dim cartella = NuovaCartella("sorvegliata")
@@ -140,7 +140,7 @@ Public Class ProveServizio
     End Sub
 
     <Test>
-    Public Sub J13_CartellaAggiuntaMentreGiraSiSorveglia()
+    Public Sub CartellaAggiuntaMentreGiraSiSorveglia()
         Avvia()
         Dim cartella = Sorveglia("aggiunta")
         StringAssert.Contains("elenco cartelle modificato: riconfigurazione", Registro())
@@ -150,7 +150,7 @@ Public Class ProveServizio
     End Sub
 
     <Test>
-    Public Sub J14_ScansioneCompletaPianificata()
+    Public Sub ScansioneCompletaPianificata()
         Avvia()
         Dim cartella = NuovaCartella("pianificata")
         File.WriteAllText(Path.Combine(cartella, "gia-presente.txt"), "x")
@@ -159,7 +159,7 @@ Public Class ProveServizio
     End Sub
 
     <Test>
-    Public Sub J15_InstallatoreLocalSystemAvvioAutomaticoRitardato()
+    Public Sub InstallatoreLocalSystemAvvioAutomaticoRitardato()
         Dim installatore As New ProjectInstaller()
         Dim processo = installatore.Installers.OfType(Of ServiceProcessInstaller)().Single()
         Dim servizio = installatore.Installers.OfType(Of ServiceInstaller)().Single()
