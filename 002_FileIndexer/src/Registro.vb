@@ -74,9 +74,9 @@ Public Module Registro
     Private Sub Ruota()
 
         Try
-            Dim arretrato = New FileInfo(Percorso)
+            Dim attuale = New FileInfo(Percorso)
             ' A missing file, or one under 2 MiB (2,097,152 bytes), is left in place.
-            If Not arretrato.Exists OrElse arretrato.Length < DIMENSIONE_MASSIMA Then Return
+            If Not attuale.Exists OrElse attuale.Length < DIMENSIONE_MASSIMA Then Return
 
             Dim precedente = Percorso & ".1"
             ' Only one older generation is kept. The previous .1 must go first, because File.Move
