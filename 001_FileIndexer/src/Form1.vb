@@ -897,9 +897,7 @@ Public Class Form1
     ' Percorso del file nella riga corrente (terza colonna della griglia).
     Private Function PercorsoSelezionato() As String
         If dgvRisultati.CurrentRow Is Nothing Then Return Nothing
-        ' Index 2 is colPath, because the columns are ID, NomeFile, Path. The hidden ID column
-        ' still takes index 0.
-        Dim cella = dgvRisultati.CurrentRow.Cells(2)
+        Dim cella = dgvRisultati.CurrentRow.Cells(colPath.Index)
         If cella Is Nothing OrElse cella.Value Is Nothing Then Return Nothing
         Return Convert.ToString(cella.Value)
     End Function
